@@ -71,7 +71,7 @@ Imports System.Windows.Forms
       resxFiles = Directory.GetFiles(binDirectory, "*.resx")
 
       For Each resxFile In resxFiles
-        appName = resxFile.Substring(resxFile.LastIndexOf("\") + 1)
+        appName = resxFile.Substring(resxFile.LastIndexOf(Path.DirectorySeparatorChar) + 1)
         If IsNothing(baseNamespace) AndAlso Not appName.StartsWith("BaseClasses") Then
           ' The first resx file not starting with "BaseClasses" sets the namespace to the text
           ' before its first dot, so "Shop.Strings.resx" gives "Shop"; later files are ignored.

@@ -76,7 +76,6 @@ Partial Public Class DatabaseConnectionsDialog
         '
         'btnOK
         '
-        Me.btnOK.DialogResult = System.Windows.Forms.DialogResult.OK
         Me.btnOK.FlatStyle = System.Windows.Forms.FlatStyle.System
         Me.btnOK.Location = New System.Drawing.Point(344, 296)
         Me.btnOK.Name = "btnOK"

@@ -501,8 +501,9 @@ Public Class DatabaseConnectionsDialog
     End Sub
 
     Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOK.Click
-        ' btnOK has DialogResult OK, so clicking it would normally close the form. Setting None
-        ' keeps the dialog open so the user can correct the reported field.
+        ' The form closes only after the connections are written, when DialogResult is set to OK
+        ' below: a DialogResult on btnOK itself closes it under Mono before this handler runs.
+        ' Setting None keeps the dialog open so the user can correct the reported field.
         If SaveCurrentConnection() = False Then
             Me.DialogResult = DialogResult.None
             Return
@@ -516,6 +517,7 @@ Public Class DatabaseConnectionsDialog
                 DatabaseConnections.Update(newConnection)
             End If
         Next
+        Me.DialogResult = DialogResult.OK
     End Sub
 
     ''' <summary>
