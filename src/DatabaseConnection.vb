@@ -131,7 +131,8 @@ Namespace Global.GalvaVik.Base.Configuration
 
         Public Property IntegratedSecurity() As Boolean
             Get
-                Return UCase(Value("Integrated Security")) = "SSPI" OrElse UCase(Value("Integrated Security")) = "TRUE"
+                Dim setting As String = UCase(Value("Integrated Security"))
+                Return setting = "SSPI" OrElse setting = "TRUE"
             End Get
             Set(ByVal newValue As Boolean)
                 Value("Integrated Security") = If(newValue, "SSPI", Nothing)
