@@ -24,10 +24,10 @@ Namespace Global.GalvaVik.Base.Configuration
         End Sub
 
         ''' <summary>
-        ''' The server type of an OLE DB provider name, or Nothing for a provider of no known type.
+        ''' The server type of the Provider, or Nothing for a provider of no known type.
         ''' </summary>
-        Friend Shared Function ServerTypeOf(ByVal provider As String) As Nullable(Of ServerType)
-            Select Case UCase(provider)
+        Private Function ServerTypeOfProvider() As Nullable(Of ServerType)
+            Select Case UCase(Value("Provider"))
                 Case "SQLOLEDB"
                     Return ServerType.SqlServer
                 Case "MICROSOFT.JET.OLEDB.4.0"
@@ -62,7 +62,16 @@ Namespace Global.GalvaVik.Base.Configuration
 
         Public ReadOnly Property TypeOfServer() As ServerType
             Get
-                Return ServerTypeOf(Value("Provider")).Value
+                Return ServerTypeOfProvider().Value
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Whether the Provider is SQL Server, Access or Oracle.
+        ''' </summary>
+        Friend ReadOnly Property HasKnownProvider() As Boolean
+            Get
+                Return ServerTypeOfProvider().HasValue
             End Get
         End Property
 

@@ -1,5 +1,4 @@
 Imports System.Collections.Generic
-Imports System.Data.Common
 Imports System.Xml
 
 Namespace Global.GalvaVik.Base.Configuration
@@ -11,16 +10,17 @@ Namespace Global.GalvaVik.Base.Configuration
     ''' </summary>
     Public Class DatabaseConnectionList
 
+        Private Const EntriesPath As String = "/configuration/connectionStrings/add"
+
         Private _webConfigFile As String
         Private _connections As New List(Of DatabaseConnection)
 
         Public Sub New(ByVal webConfigFile As String)
             _webConfigFile = webConfigFile
-            For Each entry As XmlElement In Load().SelectNodes("/configuration/connectionStrings/add")
-                Dim builder As New DbConnectionStringBuilder()
-                builder.ConnectionString = entry.GetAttribute("connectionString")
-                If builder.ContainsKey("Provider") AndAlso DatabaseConnection.ServerTypeOf(CStr(builder("Provider"))).HasValue Then
-                    _connections.Add(New DatabaseConnection(entry.GetAttribute("name"), builder.ConnectionString))
+            For Each entry As XmlElement In Load().SelectNodes(EntriesPath)
+                Dim connection As New DatabaseConnection(entry.GetAttribute("name"), entry.GetAttribute("connectionString"))
+                If connection.HasKnownProvider Then
+                    _connections.Add(connection)
                 End If
             Next
         End Sub
@@ -47,7 +47,7 @@ Namespace Global.GalvaVik.Base.Configuration
         ''' </summary>
         Public Sub Update(ByVal connection As DatabaseConnection)
             Dim document As XmlDocument = Load()
-            For Each entry As XmlElement In document.SelectNodes("/configuration/connectionStrings/add")
+            For Each entry As XmlElement In document.SelectNodes(EntriesPath)
                 If entry.GetAttribute("name") = connection.ConnectionName Then
                     entry.SetAttribute("connectionString", connection.ToConnectionString(True))
                 End If
