@@ -82,9 +82,10 @@ Imports System.Windows.Forms
 
     ' Change the default namespace if necessary
     If Not IsNothing(baseNamespace) AndAlso baseNamespace.Length > 0 Then
-      If baseNamespace <> virDir Then
+      If virDir.Length > 0 AndAlso baseNamespace <> virDir Then
         ' Every "name/" occurrence becomes "vdir/", so with namespace "Shop" and vdir "Store",
-        ' "Shop/" turns into "Store/"; the file is rewritten only when the names differ.
+        ' "Shop/" turns into "Store/"; the file is rewritten only when a vdir is given and the
+        ' names differ.
         text = text.Replace(baseNamespace & "/", virDir & "/")
         FileManager.WriteTextFile(webConfigFile, text, False)
       End If

@@ -74,8 +74,14 @@ Public Class DatabaseConnectionsDialog
     ''' Set the text to the selected object's conrresponding value.  
     ''' </summary>
     Private Sub lbxConnections_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lbxConnections.SelectedIndexChanged
-        ' Save data entered for last connection
-        SaveCurrentConnection()
+        ' Save data entered for last connection. When a value is missing, the warning is shown and
+        ' the last connection stays selected, with its fields as entered.
+        If SaveCurrentConnection() = False Then
+            RemoveHandler lbxConnections.SelectedIndexChanged, AddressOf lbxConnections_SelectedIndexChanged
+            lbxConnections.SelectedItem = _currentConnection.ConnectionName
+            AddHandler lbxConnections.SelectedIndexChanged, AddressOf lbxConnections_SelectedIndexChanged
+            Return
+        End If
 
         ' Set _currentConnection to selected connection
         Dim connection As DatabaseConnection

@@ -73,6 +73,9 @@ Public Class DialogTests
         Dim driver As New WindowDriver(
             Sub(dialog)
                 Control(Of TextBox)(dialog, "tbxServer").Text = ""
+                Choose(dialog, "Ledger")
+                Assert.Equal("Orders", Control(Of ListBox)(dialog, "lbxConnections").SelectedItem)
+                Assert.Equal("", Control(Of TextBox)(dialog, "tbxServer").Text)
                 Click(dialog, "btnOK")
             End Sub,
             Sub(dialog)
@@ -82,7 +85,7 @@ Public Class DialogTests
 
         Install(site, Nothing, driver)
 
-        Assert.Equal({"Please enter values for both the Database and Server names."}, driver.Messages)
+        Assert.Equal({"Please enter values for both the Database and Server names.", "Please enter values for both the Database and Server names."}, driver.Messages)
         Assert.Contains("data source=dbhost2", ConnectionStringOf(site, "Orders"))
     End Sub
 

@@ -24,6 +24,15 @@ Public Class InstallTests
     End Sub
 
     <Fact>
+    Public Sub NoVirtualDirectoryGivesNoRename()
+        Dim site As String = CreateSite(ShopConfig, "Shop.Strings.resx")
+
+        Install(site, Nothing)
+
+        Assert.Equal(ShopConfig, WebConfigOf(site))
+    End Sub
+
+    <Fact>
     Public Sub ErrorReadingConnectionsIsShownAsException()
         Dim site As String = CreateSite("<configuration><connectionStrings>")
         Dim driver As New WindowDriver()
