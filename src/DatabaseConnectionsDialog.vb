@@ -84,14 +84,11 @@ Public Class DatabaseConnectionsDialog
         End If
 
         ' Set _currentConnection to selected connection
-        Dim connection As DatabaseConnection
         Dim connectionName As String
         ' Connections are looked up by the display name, so each name in the list is expected to
         ' be unique.
         connectionName = CStr(lbxConnections.SelectedItem)
-        connection = DatabaseConnections.Item(connectionName)
-
-        _currentConnection = connection
+        _currentConnection = DatabaseConnections.Item(connectionName)
 
         ' Update data
         UpdateUI()
@@ -245,7 +242,7 @@ Public Class DatabaseConnectionsDialog
 
         If (fileDialog.ShowDialog() = DialogResult.OK) Then
             Dim filePath As String = fileDialog.FileName
-            If (filePath IsNot Nothing AndAlso filePath IsNot Nothing) Then
+            If (filePath IsNot Nothing) Then
                 ' The server field holds the Access file path. The button is visible only for
                 ' Access connections.
                 tbxServer.Text = filePath
@@ -495,12 +492,9 @@ Public Class DatabaseConnectionsDialog
         _updatedConnections.Clear()
 
         ' Set _currentConnection to selected connection
-        Dim connection As DatabaseConnection
         Dim connectionName As String
         connectionName = CStr(lbxConnections.SelectedItem)
-        connection = DatabaseConnections.Item(connectionName)
-
-        _currentConnection = connection
+        _currentConnection = DatabaseConnections.Item(connectionName)
 
         ' Update data
         UpdateUI()
