@@ -64,18 +64,18 @@ Imports System.Windows.Forms
 
     ' Look for the resx files to determine the base namespace
     Dim resxFiles() As String
-    Dim resxFile, appName As String
+    Dim resxFile, resxFileName As String
 
     Dim binDirectory As String = Path.Combine(targetFolder, "bin")
     If Directory.Exists(binDirectory) Then
       resxFiles = Directory.GetFiles(binDirectory, "*.resx")
 
       For Each resxFile In resxFiles
-        appName = resxFile.Substring(resxFile.LastIndexOf(Path.DirectorySeparatorChar) + 1)
-        If IsNothing(baseNamespace) AndAlso Not appName.StartsWith("BaseClasses") Then
+        resxFileName = resxFile.Substring(resxFile.LastIndexOf(Path.DirectorySeparatorChar) + 1)
+        If IsNothing(baseNamespace) AndAlso Not resxFileName.StartsWith("BaseClasses") Then
           ' The first resx file not starting with "BaseClasses" sets the namespace to the text
           ' before its first dot, so "Shop.Strings.resx" gives "Shop"; later files are ignored.
-          baseNamespace = appName.Substring(0, appName.IndexOf("."))
+          baseNamespace = resxFileName.Substring(0, resxFileName.IndexOf("."))
         End If
       Next
     End If
