@@ -71,7 +71,7 @@ Public Class DatabaseConnectionsDialog
     End Sub
 
     ''' <summary>
-    ''' Set the text to the selected object's conrresponding value.  
+    ''' Set the text to the selected object's corresponding value.  
     ''' </summary>
     Private Sub lbxConnections_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lbxConnections.SelectedIndexChanged
         ' Save data entered for last connection. When a value is missing, the warning is shown and
